@@ -10,7 +10,7 @@ Public Class [Global]
 	Private components As System.ComponentModel.IContainer
 
 #End Region
-	Private cbIPA As CatalogBuilder
+	Private Shared cbIPA As CatalogBuilder
 
 	Sub New()
 		MyBase.New()
