@@ -90,11 +90,11 @@ Public Class CatalogBuilder
 		strCatalogPath = mstrCatalogDirectory & mstrName & ".catalog.xml"
 		If File.Exists(strCatalogPath) Then xmlResult.Load(strCatalogPath)
 
-		' Without personalities.xml, an existing catalog is emptied; otherwise a new document with
-		' an empty Personalities root is started.
+		' Without personalities.xml, an existing catalog is emptied to an empty Personalities root;
+		' otherwise a new document with an empty Personalities root is started.
 		If Not File.Exists(mstrWatchDirectory & "personalities.xml") Then
 			If xmlResult.OuterXml.Length > 0 Then
-				xmlResult.InnerXml = ""
+				xmlResult.LoadXml("<Personalities />")
 			Else
 				xmlResult.CreateXmlDeclaration("1.0", "", "yes")
 				xmlElementNode = xmlResult.CreateElement("Personalities")
