@@ -201,12 +201,12 @@ Public Class CatalogBuilder
 		Dim lngReturn As Long
 
 		strDir = mstrWatchDirectory & strFQN
-		' Dots become the separator already used in the path, e.g. "C:\store\" & "pkg.v1" gives
-		' "C:\store\pkg\v1".
+		' Dots in the FQN become the separator already used in the path, e.g. "C:\store\" & "pkg.v1"
+		' gives "C:\store\pkg\v1".
 		If InStr(strDir, "/") > 0 Then
-			strDir = Replace(strDir, ".", "/")
+			strDir = mstrWatchDirectory & Replace(strFQN, ".", "/")
 		Else
-			strDir = Replace(strDir, ".", "\")
+			strDir = mstrWatchDirectory & Replace(strFQN, ".", "\")
 		End If
 
 		Try
