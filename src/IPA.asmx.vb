@@ -392,7 +392,7 @@ Public Class IPA
                 newPersonality.Size = SizeInBytes.ToString
 
                 'Now zip the list of files and populate newPersonality.Docs with the zip
-                Dim strZipFilePath As String = System.Configuration.ConfigurationSettings.AppSettings("WorkingDirectory") & FQN & ".zip"
+                Dim strZipFilePath As String = System.Configuration.ConfigurationSettings.AppSettings("WorkingDirectory") & FQN & "." & Guid.NewGuid.ToString("N") & ".zip"
                 If IsPathInFolder(System.Configuration.ConfigurationSettings.AppSettings("WorkingDirectory"), strZipFilePath) = False Then
                     Throw New System.Web.Services.Protocols.SoapException("Invalid personality name", System.Web.Services.Protocols.SoapException.ClientFaultCode, Context.Request.Url.AbsoluteUri)
                 End If
