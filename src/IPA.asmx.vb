@@ -293,6 +293,7 @@ Public Class IPA
                 Return .Result
             End With
         Catch
+            Throw
         End Try
     End Function
 
