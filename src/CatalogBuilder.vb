@@ -43,11 +43,7 @@ Public Class CatalogBuilder
 
 	Friend Property [CatalogDirectory]() As [String]
 		Get
-			Dim strReturn As String
-
-			strReturn = mstrCatalogDirectory
-
-			Return strReturn
+			Return mstrCatalogDirectory
 		End Get
 		Set(ByVal Value As [String])
 
@@ -80,7 +76,6 @@ Public Class CatalogBuilder
 		Dim xmlElementNode As XmlElement
 		Dim xmlTarget As XmlDocument = New XmlDocument
 		Dim strCatalogPath As String
-		Dim nCount As Integer
 		Dim nCountPer As Integer
 
 		' Writing the catalog inside the watched folder would raise a change event that starts
@@ -195,7 +190,6 @@ Public Class CatalogBuilder
 	Private Function GetDocBytes(ByVal strFQN As String) As Long
 
 		Dim strDir As String
-		Dim strFile As String
 		Dim a() As String
 		Dim nCount As Integer
 		Dim lngReturn As Long
