@@ -169,7 +169,7 @@ Public Class CatalogBuilder
 	''' leaves an empty one. Appending replaces any attribute of the same name, so rebuilds do not
 	''' duplicate attributes.
 	''' </summary>
-	Private Function CopyAttribute(ByVal nodTarget As XmlNode, ByVal AttrName As String, ByVal nodSource As XmlNode)
+	Private Sub CopyAttribute(ByVal nodTarget As XmlNode, ByVal AttrName As String, ByVal nodSource As XmlNode)
 		Try
 			Dim xmlAttr As XmlAttribute
 
@@ -181,7 +181,7 @@ Public Class CatalogBuilder
 
 		End Try
 
-	End Function
+	End Sub
 
 	''' <summary>
 	''' Returns the total size of the files directly in the folder named by the FQN, or 0 if that
@@ -223,7 +223,7 @@ Public Class CatalogBuilder
 	''' Appending replaces a same-named attribute, so each rebuild keeps one Published, Size and
 	''' FQN.
 	''' </summary>
-	Private Function AddAttribute(ByVal nodTarget As XmlNode, ByVal AttrName As String, ByVal AttrValue As String)
+	Private Sub AddAttribute(ByVal nodTarget As XmlNode, ByVal AttrName As String, ByVal AttrValue As String)
 		Dim xmlAttr As XmlAttribute
 
 		xmlAttr = nodTarget.OwnerDocument.CreateAttribute(AttrName)
@@ -231,9 +231,9 @@ Public Class CatalogBuilder
 
 		xmlAttr.Value = AttrValue
 
-	End Function
+	End Sub
 
-	Private Function MonitorPersonalities()
+	Private Sub MonitorPersonalities()
 
 		With watcher
 			'This is the path to watch.  "\" is the root.
@@ -251,20 +251,20 @@ Public Class CatalogBuilder
 			AddHandler watcher.Renamed, AddressOf OnRename
 		End With
 
-	End Function
+	End Sub
 
 	''' <summary>
 	''' Removing handlers that were never added has no effect, so this can run before
 	''' MonitorPersonalities. The watcher itself keeps running.
 	''' </summary>
-	Friend Function ReleaseHandlers()
+	Friend Sub ReleaseHandlers()
 
 		RemoveHandler watcher.Changed, AddressOf OnChanged
 		RemoveHandler watcher.Created, AddressOf OnChanged
 		RemoveHandler watcher.Deleted, AddressOf OnChanged
 		RemoveHandler watcher.Renamed, AddressOf OnRename
 
-	End Function
+	End Sub
 
 	''' <summary>
 	''' Every created, changed, deleted or renamed item rebuilds the whole catalog.
