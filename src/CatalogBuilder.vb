@@ -72,7 +72,7 @@ Public Class CatalogBuilder
 
 	Friend Sub BuildCatalog()
 		Dim xmlResult As New XmlDocument
-		Dim nodTemp As XmlNode
+		Dim nodPersonality As XmlNode
 		Dim xmlElementNode As XmlElement
 		Dim xmlTarget As XmlDocument = New XmlDocument
 		Dim strCatalogPath As String
@@ -106,49 +106,49 @@ Public Class CatalogBuilder
 			End Try
 
 			Dim xmlManifest As New XmlDocument
-			Dim nodManifestTarget As XmlNode
+			Dim nodManifest As XmlNode
 			Dim nodList As XmlNodeList
-			Dim strCatalogSourcePath As String
-			Dim strFQN As String, strCatalogTargetPath As String
+			Dim strManifestName As String
+			Dim strFQN As String, strManifestPath As String
 			nodList = xmlResult.SelectNodes("//Personality")
 			For nCountPer = 0 To nodList.Count - 1
-				nodTemp = nodList.Item(nCountPer)
+				nodPersonality = nodList.Item(nCountPer)
 				' Each entry has its own Try, so one bad manifest does not stop the others. A
 				' failing entry keeps the attributes it already received.
 				Try
 					' An entry with no Manifest attribute fails here and is left unchanged.
-					strCatalogSourcePath = nodTemp.Attributes.GetNamedItem("Manifest").Value.ToString
-					strCatalogTargetPath = mstrWatchDirectory & strCatalogSourcePath
+					strManifestName = nodPersonality.Attributes.GetNamedItem("Manifest").Value.ToString
+					strManifestPath = mstrWatchDirectory & strManifestName
 					' Entries whose Manifest is empty, or whose manifest file is missing, are
 					' dropped from the catalog.
-					If strCatalogSourcePath.Length = 0 Then
-						nodTemp.ParentNode.RemoveChild(nodTemp)
-					ElseIf Not File.Exists(strCatalogTargetPath) Then
-						nodTemp.ParentNode.RemoveChild(nodTemp)
+					If strManifestName.Length = 0 Then
+						nodPersonality.ParentNode.RemoveChild(nodPersonality)
+					ElseIf Not File.Exists(strManifestPath) Then
+						nodPersonality.ParentNode.RemoveChild(nodPersonality)
 					Else
-						xmlManifest.Load(strCatalogTargetPath)
-						nodManifestTarget = xmlManifest.SelectSingleNode("//Manifest")
+						xmlManifest.Load(strManifestPath)
+						nodManifest = xmlManifest.SelectSingleNode("//Manifest")
 
 						' If the manifest lacks an attribute, the entry still gets that attribute,
 						' left empty.
-						Me.CopyAttribute(nodTemp, "Name", nodManifestTarget)
-						Me.CopyAttribute(nodTemp, "Description", nodManifestTarget)
-						Me.CopyAttribute(nodTemp, "Version", nodManifestTarget)
-						Me.CopyAttribute(nodTemp, "Author", nodManifestTarget)
-						Me.CopyAttribute(nodTemp, "Categories", nodManifestTarget)
-						Me.CopyAttribute(nodTemp, "Keywords", nodManifestTarget)
-						Me.CopyAttribute(nodTemp, "InformationURL", nodManifestTarget)
+						Me.CopyAttribute(nodPersonality, "Name", nodManifest)
+						Me.CopyAttribute(nodPersonality, "Description", nodManifest)
+						Me.CopyAttribute(nodPersonality, "Version", nodManifest)
+						Me.CopyAttribute(nodPersonality, "Author", nodManifest)
+						Me.CopyAttribute(nodPersonality, "Categories", nodManifest)
+						Me.CopyAttribute(nodPersonality, "Keywords", nodManifest)
+						Me.CopyAttribute(nodPersonality, "InformationURL", nodManifest)
 
 						' Published is the manifest file's last write time in UTC, formatted with
 						' the server culture.
-						Me.AddAttribute(nodTemp, "Published", File.GetLastWriteTimeUtc(strCatalogTargetPath).ToString)
+						Me.AddAttribute(nodPersonality, "Published", File.GetLastWriteTimeUtc(strManifestPath).ToString)
 						' "//FQN" searches the whole manifest document and takes the first FQN
 						' element.
-						strFQN = nodManifestTarget.SelectSingleNode("//FQN").InnerXml
-						Me.AddAttribute(nodTemp, "Size", Me.GetDocBytes(strFQN).ToString)
-						Me.AddAttribute(nodTemp, "FQN", strFQN)
+						strFQN = nodManifest.SelectSingleNode("//FQN").InnerXml
+						Me.AddAttribute(nodPersonality, "Size", Me.GetDocBytes(strFQN).ToString)
+						Me.AddAttribute(nodPersonality, "FQN", strFQN)
 					End If
-					strCatalogSourcePath = ""
+					strManifestName = ""
 				Catch exInCount As Exception
 
 				End Try
@@ -190,7 +190,7 @@ Public Class CatalogBuilder
 	Private Function GetDocBytes(ByVal strFQN As String) As Long
 
 		Dim strDir As String
-		Dim a() As String
+		Dim astrFiles() As String
 		Dim nCount As Integer
 		Dim lngReturn As Long
 
@@ -206,9 +206,9 @@ Public Class CatalogBuilder
 		Try
 			If Directory.Exists(strDir) Then
 				' Subfolders are not counted.
-				a = Directory.GetFiles(strDir)
-				For nCount = 0 To a.Length - 1
-					lngReturn += FileLen(a(nCount))
+				astrFiles = Directory.GetFiles(strDir)
+				For nCount = 0 To astrFiles.Length - 1
+					lngReturn += FileLen(astrFiles(nCount))
 				Next
 			End If
 		Catch ex As Exception
