@@ -13,11 +13,11 @@ Public Class CatalogBuilder
 	Dim mstrCatalogDirectory As String
 	Dim mstrName As String
 
-	Friend Property [WatchDirectory]() As [String]
+	Friend Property WatchDirectory() As String
 		Get
 			Return mstrWatchDirectory
 		End Get
-		Set(ByVal Value As [String])
+		Set(ByVal Value As String)
 
 			' An empty path only detaches the change handlers and keeps the previous directory
 			' value.
@@ -41,11 +41,11 @@ Public Class CatalogBuilder
 		End Set
 	End Property
 
-	Friend Property [CatalogDirectory]() As [String]
+	Friend Property CatalogDirectory() As String
 		Get
 			Return mstrCatalogDirectory
 		End Get
-		Set(ByVal Value As [String])
+		Set(ByVal Value As String)
 
 			'	Set the name of the catalog directory.
 			mstrCatalogDirectory = Value
@@ -61,11 +61,11 @@ Public Class CatalogBuilder
 	End Property
 
 
-	Friend Property [CatalogName]() As [String]
+	Friend Property CatalogName() As String
 		Get
 			Return mstrName
 		End Get
-		Set(ByVal Value As [String])
+		Set(ByVal Value As String)
 			mstrName = Value
 		End Set
 	End Property
