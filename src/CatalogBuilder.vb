@@ -117,7 +117,7 @@ Public Class CatalogBuilder
 				' failing entry keeps the attributes it already received.
 				Try
 					' An entry with no Manifest attribute fails here and is left unchanged.
-					strManifestName = nodPersonality.Attributes.GetNamedItem("Manifest").Value.ToString
+					strManifestName = nodPersonality.Attributes.GetNamedItem("Manifest").Value
 					strManifestPath = mstrWatchDirectory & strManifestName
 					' Entries whose Manifest is empty, or whose manifest file is missing, are
 					' dropped from the catalog.

@@ -332,7 +332,7 @@ Public Class IPA
 
         Dim newPersonality As PersonalityAgent
         Dim ManifestFilePath = System.Configuration.ConfigurationSettings.AppSettings("WatchDirectory") & "manifest." & FQN & ".xml"
-        If IsPathInFolder(System.Configuration.ConfigurationSettings.AppSettings("WatchDirectory"), CStr(ManifestFilePath)) = False OrElse System.IO.File.Exists(ManifestFilePath) = False Then
+        If IsPathInFolder(System.Configuration.ConfigurationSettings.AppSettings("WatchDirectory"), ManifestFilePath) = False OrElse System.IO.File.Exists(ManifestFilePath) = False Then
             Throw New System.Web.Services.Protocols.SoapException("Manifest not found at " & ManifestFilePath, System.Web.Services.Protocols.SoapException.ServerFaultCode, Context.Request.Url.AbsoluteUri)
         End If
         Try
