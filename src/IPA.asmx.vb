@@ -401,7 +401,7 @@ Public Class IPA
                     System.IO.File.Delete(strZipFilePath)
                 End If
                 Dim oZip As DZip = New DZip
-                If oZip.ZipFiles(kvpCommandLineParams.ToString, strMasterKey, strZipFilePath, strError) = 0 Then
+                If oZip.ZipFiles(kvpCommandLineParams.ToString, strMasterKey, strZipFilePath, strError) = CDZipNET.ZIPRESPONSE.ZR_OK Then
                     Dim oFileStream As FileStream = New FileStream(strZipFilePath, FileMode.Open, FileAccess.Read)
                     If oFileStream.CanRead Then
                         Dim bytes(CInt(oFileStream.Length) - 1) As Byte
