@@ -283,18 +283,14 @@ Public Class IPA
     End Function
 
     Private Function EncryptString(ByVal Input As String, ByVal Key As String) As String
-        Try
-            Dim objCrypto As CryptoTripleDES = New CryptoTripleDES
-            With objCrypto
-                .Key = Key
-                .OutputFormat = OutputFormat_t.vbxHex
-                .Compressed = -1
-                .Encrypt(Input)
-                Return .Result
-            End With
-        Catch
-            Throw
-        End Try
+        Dim objCrypto As CryptoTripleDES = New CryptoTripleDES
+        With objCrypto
+            .Key = Key
+            .OutputFormat = OutputFormat_t.vbxHex
+            .Compressed = -1
+            .Encrypt(Input)
+            Return .Result
+        End With
     End Function
 
     <WebMethod(EnableSession:=True, Description:="Return IPA Personality")> _
