@@ -5,7 +5,7 @@ Imports System.Xml
 Imports System.IO
 Imports CRYPTOTOOLSLib
 Imports dznet.dziczip
-Imports VBA
+Imports Microsoft.VisualBasic
 Imports welvitecUIAccess
 
 <System.Web.Services.WebService(Namespace:="http://catalog.example/IPA")> _
