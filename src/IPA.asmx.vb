@@ -336,8 +336,8 @@ Public Class IPA
             'Build a space delimited list of all files listed in the manifest
             'They will get zipped and the docs element will eventually be populated
             Dim RootCommandLinefileSpec As String = System.Configuration.ConfigurationSettings.AppSettings("WatchDirectory") & Replace(FQN, ".", "\") & "\"
-            Dim kvpCommandLineParams As New System.Text.StringBuilder
-            kvpCommandLineParams.Append("""" & ManifestFilePath & """" & Space(1))
+            Dim CommandLineFileSpec As New System.Text.StringBuilder
+            CommandLineFileSpec.Append("""" & ManifestFilePath & """" & Space(1))
             Dim xd As XmlDocument = New XmlDocument
             Try
                 With xd
@@ -384,7 +384,7 @@ Public Class IPA
                 For i = 0 To List.Count - 1
                     filepath = RootCommandLinefileSpec & List.Item(i).InnerText
                     SizeInBytes += FileLen(filepath)
-                    kvpCommandLineParams.Append("""" & filepath & """" & Space(1))
+                    CommandLineFileSpec.Append("""" & filepath & """" & Space(1))
                 Next
                 newPersonality.Size = SizeInBytes.ToString
 
@@ -397,7 +397,7 @@ Public Class IPA
                     System.IO.File.Delete(strZipFilePath)
                 End If
                 Dim oZip As DZip = New DZip
-                If oZip.ZipFiles(kvpCommandLineParams.ToString, strMasterKey, strZipFilePath, strError) = CDZipNET.ZIPRESPONSE.ZR_OK Then
+                If oZip.ZipFiles(CommandLineFileSpec.ToString, strMasterKey, strZipFilePath, strError) = CDZipNET.ZIPRESPONSE.ZR_OK Then
                     Dim oFileStream As FileStream = New FileStream(strZipFilePath, FileMode.Open, FileAccess.Read)
                     If oFileStream.CanRead Then
                         Dim bytes(CInt(oFileStream.Length) - 1) As Byte
