@@ -1,7 +1,5 @@
 Public Class DZip
 
-	Private mobjZIP As New CDZipNET
-
 	''' <summary>
 	''' Each call uses a fresh object reset by InitZIP. ErrorDescription is set only on failure; the
 	''' return value is the library's error code.
